@@ -63,10 +63,10 @@ Module vb_SetupDB
                 ' small, at the cost of log backups and point-in-time restore.
                 DoSql(conn, $"ALTER DATABASE {dbName} SET RECOVERY SIMPLE;")
             Catch ex1 As InvalidOperationException
-                LogError($"Invalid operation error creating your database at step #{iStep}: {ex1.Message}. Connection String = {conn.ConnectionString}; DBName = {dbName}")
+                LogError($"Invalid operation error creating your database at step #{iStep}: {ex1.Message}. Connection String = {conn.ConnectionString}; DBName = {dbName}", "mu")
                 Throw ex1
             Catch ex2 As Exception
-                LogError($"Error creating your database: {ex2.Message} at step #{iStep}")
+                LogError($"Error creating your database: {ex2.Message} at step #{iStep}", "mu")
                 Throw ex2
             End Try
         End Using

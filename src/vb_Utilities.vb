@@ -362,7 +362,7 @@ Module vb_Utilities
                         sb.Append("\b0\ul0")
                         hasBullet = False
                     End If
-                    sb.Append("\par")
+                    sb.Append("\par ")
                 Else
                     sb.Append(c)
                 End If
