@@ -1,0 +1,68 @@
+#!/bin/bash
+# Starts the installer (a Release build) against the stand-ins in stubs/, or with "test" runs the tests
+# against them. It installs what is missing from Debian's packages, builds, makes the stand-in CA and
+# certificate if missing, lays the tool stand-ins (netsh, wmic, SqlLocalDb) and the VC++ runtime file in
+# the run's folders, starts the web and SQL Server stand-ins, and ends them when it is done.
+set -euo pipefail
+root=$(cd "$(dirname "$0")" && pwd)
+mode=${1:-start}
+run=$root/run
+
+missing=""
+for p in mono-complete ca-certificates-mono xvfb xauth gss-ntlmssp libgdiplus openssl; do
+  dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"
+done
+if [ -n "$missing" ]; then
+  apt-get update -qq
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null
+fi
+
+export DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
+if [ "$mode" = test ]; then
+  dotnet build "$root/tests/BrickTracInstaller.Tests.vbproj" -c Release -nologo -v q
+else
+  dotnet build "$root/src/BrickTracInstaller.vbproj" -c Release -nologo -v q
+fi
+standins=$root/stubs/bin/Release/net48/StandIns.exe
+
+certs=$run/certs
+if [ ! -f "$certs/site.p12" ]; then
+  mkdir -p "$certs" && cd "$certs"
+  openssl req -x509 -newkey rsa:2048 -nodes -keyout ca.key -out ca.crt -days 3650 -subj "/CN=BrickTrac stand-in CA" 2>/dev/null
+  openssl req -newkey rsa:2048 -nodes -keyout site.key -out site.csr -subj "/CN=updates.example" 2>/dev/null
+  printf 'subjectAltName=DNS:updates.example,DNS:www.mediafire.com,DNS:script.google.com,DNS:download.microsoft.com,DNS:aka.ms\n' > site.ext
+  openssl x509 -req -in site.csr -CA ca.crt -CAkey ca.key -CAcreateserial -out site.crt -days 3650 -extfile site.ext 2>/dev/null
+  openssl pkcs12 -export -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -in site.crt -inkey site.key -out site.p12 -passout pass:standin
+fi
+
+# The run's folders: a test run starts from nothing, a start keeps its machine state between starts.
+dir=$run/$mode
+[ "$mode" = test ] && rm -rf "$dir"
+mkdir -p "$dir/home" "$dir/work" "$dir/bin" "$dir/sql" "$dir/uploads"
+[ -d "$dir/home/.config/.mono/new-certs" ] || HOME=$dir/home cert-sync --quiet --user "$certs/ca.crt" >/dev/null
+printf 'STANDIN:%s:standin\n' "$(whoami)" > "$dir/ntlm_users"
+cp "$standins" "$dir/bin/netsh"
+cp "$standins" "$dir/bin/wmic"
+tools="$dir/work/C:/Program Files (x86)/ValviRa/BrickTrac"
+mkdir -p "$tools" && cp "$standins" "$tools/SqlLocalDb"
+touch "$dir/work/C:\\Windows\\SysNative\\vcruntime140.dll"
+
+mono "$standins" web "$root/stubs/site" "$dir/uploads" "$certs/site.p12" 3128 > "$dir/web.log" 2>&1 &
+web=$!
+mono "$standins" sql "$dir/sql" 1433 > "$dir/sql.log" 2>&1 &
+sql=$!
+trap 'kill $web $sql 2>/dev/null || true' EXIT
+for port in 3128 1433; do
+  for _ in $(seq 100); do (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null && break; sleep 0.1; done
+done
+
+export HOME=$dir/home PATH=$dir/bin:$PATH NTLM_USER_FILE=$dir/ntlm_users LANG=en_US.UTF-8
+export http_proxy=http://127.0.0.1:3128 https_proxy=http://127.0.0.1:3128 STANDIN_OPENED=$dir/opened.txt STANDIN_WORK=$dir/work
+display=()
+[ -n "${DISPLAY:-}" ] || display=(xvfb-run -a -s "-screen 0 1024x768x24")
+cd "$dir/work"
+if [ "$mode" = test ]; then
+  "${display[@]}" dotnet test "$root/tests/BrickTracInstaller.Tests.vbproj" -c Release --no-build -nologo
+else
+  "${display[@]}" mono "$root/src/bin/Release/net48/BrickTracInstaller.exe"
+fi

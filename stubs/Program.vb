@@ -1,0 +1,22 @@
+' Stand-in entry point (not part of the installer). One program serves every stand-in:
+'   StandIns.exe web SITE_DIR UPLOAD_DIR CERT.p12 PORT   the web servers' stand-in (WebStandIn.vb)
+'   StandIns.exe sql STATE_DIR [PORT]                     the SQL Server stand-in (SqlServerStandIn.vb)
+' Copied under the names netsh, wmic or SqlLocalDb it acts as that tool.
+
+Module Program
+    Function Main(args As String()) As Integer
+        Select Case LCase(Path.GetFileNameWithoutExtension(Reflection.Assembly.GetEntryAssembly().Location))
+            Case "netsh" : Return NetshStandIn.Run(args)
+            Case "wmic" : Return WmicStandIn.Run(args)
+            Case "sqllocaldb" : Return SqlLocalDbStandIn.Run(args)
+        End Select
+        Select Case If(args.Length > 0, args(0), "")
+            Case "web" : WebStandIn.Serve(args(1), args(2), args(3), CInt(args(4)))
+            Case "sql" : SqlServerStandIn.Serve(args(1), If(args.Length > 2, CInt(args(2)), 1433))
+            Case Else
+                Console.Error.WriteLine("usage: StandIns.exe web SITE_DIR UPLOAD_DIR CERT.p12 PORT | sql STATE_DIR [PORT]")
+                Return 2
+        End Select
+        Return 0
+    End Function
+End Module
