@@ -43,8 +43,12 @@ mkdir -p "$dir/home" "$dir/work" "$dir/bin" "$dir/sql" "$dir/uploads"
 printf 'STANDIN:%s:standin\n' "$(whoami)" > "$dir/ntlm_users"
 cp "$standins" "$dir/bin/netsh"
 cp "$standins" "$dir/bin/wmic"
-tools="$dir/work/C:/Program Files (x86)/ValviRa/BrickTrac"
-mkdir -p "$tools" && cp "$standins" "$tools/SqlLocalDb"
+# Mono runs a relative program path by its literal name (backslashes and all), once the same path with
+# the backslashes turned into '/' is found too: the tool stands at the first, the second names it.
+tool="$dir/work/C:\\Program Files (x86)\\ValviRa\\BrickTrac\\SqlLocalDb"
+cp "$standins" "$tool" && chmod +x "$tool" "$dir/bin/netsh" "$dir/bin/wmic"
+mkdir -p "$dir/work/C:/Program Files (x86)/ValviRa/BrickTrac"
+ln -sf "$tool" "$dir/work/C:/Program Files (x86)/ValviRa/BrickTrac/SqlLocalDb"
 touch "$dir/work/C:\\Windows\\SysNative\\vcruntime140.dll"
 
 mono "$standins" web "$root/stubs/site" "$dir/uploads" "$certs/site.p12" 3128 > "$dir/web.log" 2>&1 &

@@ -1,10 +1,10 @@
 ' Stand-in for Windows' netsh (not the real tool): keeps URL reservations and firewall rules in the
-' state file netsh.state beside itself, one "urlacl URL USER" or "rule NAME ARGS" line each, and prints
+' state file beside itself, named after it with ".state", one "urlacl URL USER" or "rule NAME ARGS" line each, and prints
 ' what netsh prints for "http show|add|delete urlacl" and "advfirewall firewall add|delete rule".
 
 Module NetshStandIn
     Function Run(args As String()) As Integer
-        Dim stateFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "netsh.state")
+        Dim stateFile As String = Reflection.Assembly.GetEntryAssembly().Location & ".state"
         Dim state As List(Of String) = If(File.Exists(stateFile), File.ReadAllLines(stateFile).ToList(), New List(Of String))
         Dim named = Function(key As String) As String
                         Dim arg As String = args.FirstOrDefault(Function(a) a.StartsWith(key & "=", StringComparison.OrdinalIgnoreCase))

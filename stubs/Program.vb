@@ -5,7 +5,8 @@
 
 Module Program
     Function Main(args As String()) As Integer
-        Select Case LCase(Path.GetFileNameWithoutExtension(Reflection.Assembly.GetEntryAssembly().Location))
+        ' The name it was started under; on Mono a Windows path's backslashes may stay in the file name.
+        Select Case LCase(Path.GetFileNameWithoutExtension(Reflection.Assembly.GetEntryAssembly().Location.Split("\"c).Last()))
             Case "netsh" : Return NetshStandIn.Run(args)
             Case "wmic" : Return WmicStandIn.Run(args)
             Case "sqllocaldb" : Return SqlLocalDbStandIn.Run(args)

@@ -1,10 +1,10 @@
 ' Stand-in for SQL Server LocalDB's SqlLocalDb tool (not the real tool). It keeps its instances in
-' the state file SqlLocalDb.instances beside itself, one "NAME VERSION SHARED_NAME" line each, and
+' the state file beside itself, named after it with ".instances", one "NAME VERSION SHARED_NAME" line each, and
 ' answers "i", "i NAME", "c NAME VERSION [-s]" and "h NAME SHARED_NAME" as the real tool prints them.
 
 Module SqlLocalDbStandIn
     Function Run(args As String()) As Integer
-        Dim stateFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlLocalDb.instances")
+        Dim stateFile As String = Reflection.Assembly.GetEntryAssembly().Location & ".instances"
         Dim instances As List(Of String()) = If(File.Exists(stateFile), File.ReadAllLines(stateFile), {}).Select(Function(l) l.Split(" "c)).ToList()
         Dim find = Function(name As String) instances.FirstOrDefault(Function(i) String.Equals(i(0), name, StringComparison.OrdinalIgnoreCase))
         Select Case If(args.Length > 0, args(0).ToLowerInvariant(), "")
