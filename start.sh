@@ -66,7 +66,7 @@ display=()
 [ -n "${DISPLAY:-}" ] || display=(xvfb-run -a -s "-screen 0 1024x768x24")
 cd "$dir/work"
 if [ "$mode" = test ]; then
-  "${display[@]}" dotnet test "$root/tests/BrickTracInstaller.Tests.vbproj" -c Release --no-build -nologo
+  "${display[@]}" dotnet test "$root/tests/BrickTracInstaller.Tests.vbproj" -c Release --no-build -nologo "${@:2}"
 else
   "${display[@]}" mono "$root/src/bin/Release/net48/BrickTracInstaller.exe"
 fi

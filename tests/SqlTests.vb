@@ -52,16 +52,11 @@ Public Class SqlTests
     Public Sub ExistingFilesAreAttachedOrSetAsideAsTheUserAnswers()
         CreateNewDatabase(dbName)
         DoSql("CREATE TABLE Kept (ID INT);")
-        Using New Dialogs("Yes")
-            CreateNewDatabase(dbName)
-        End Using
+        Answering(Sub(form) CreateNewDatabase(dbName), "Yes")
         Assert.Equal(1, Registered())
         Assert.Contains("CREATE TABLE Kept", File.ReadAllText(dbFiles & ".ldf"))
 
-        Using answers As New Dialogs("No")
-            CreateNewDatabase(dbName)
-            Assert.Equal(0, answers.Unanswered)
-        End Using
+        Answering(Sub(form) CreateNewDatabase(dbName), "No")
         Assert.Equal(1, Registered())
         Assert.DoesNotContain("CREATE TABLE Kept", File.ReadAllText(dbFiles & ".ldf"))
         Assert.Contains("CREATE TABLE Kept", File.ReadAllText($"{dbFiles}_{Date.Today:yyyy-MM-dd}.ldf"))

@@ -1,3 +1,6 @@
+Imports System.Runtime.ExceptionServices
+Imports System.Threading
+
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
@@ -11,4 +14,39 @@ Public MustInherit Class StandInTest
         Environment.CurrentDirectory = Work
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\ValviRa\BrickTrac", False)
     End Sub
+
+    ''' <summary>
+    ''' Runs a job on a UI thread of its own, with the program's Form1, answering its prompts in order,
+    ''' and returns their texts; each answer must be used. An Application.Exit in the job (which Mono
+    ''' posts to the first UI thread's queue) then cannot end a later test's prompts.
+    ''' </summary>
+    Protected Shared Function Answering(job As Action(Of Form1), ParamArray answers As String()) As List(Of String)
+        Dim prompts As List(Of String) = Nothing
+        Dim failure As ExceptionDispatchInfo = Nothing
+        Dim ui As New Thread(Sub()
+                                 Try
+                                     Using form As New Form1(), dialogs As New Dialogs(answers)
+                                         job(form)
+                                         prompts = dialogs.Prompts
+                                         Assert.Equal(0, dialogs.Unanswered)
+                                     End Using
+                                 Catch ex As Exception
+                                     failure = ExceptionDispatchInfo.Capture(ex)
+                                 End Try
+                             End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        ui.Join()
+        failure?.Throw()
+        Assert.DoesNotContain(prompts, Function(p) p.StartsWith("UNEXPECTED"))
+        Return prompts
+    End Function
+
+    ''' <summary>Runs a job as the program runs it: Form1 shown, the job clicks its button.</summary>
+    Protected Shared Function RunJob(job As Action(Of Form1), ParamArray answers As String()) As List(Of String)
+        Return Answering(Sub(form)
+                             form.Show()
+                             job(form)
+                         End Sub, answers)
+    End Function
 End Class

@@ -57,7 +57,8 @@ Namespace ProgressBarSample
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             Dim g As Graphics = e.Graphics
             Dim rect As Rectangle = ClientRectangle
-            ProgressBarRenderer.DrawHorizontalBar(g, rect)
+            g.Clear(BackColor)
+            ControlPaint.DrawBorder(g, rect, SystemColors.ControlDark, ButtonBorderStyle.Solid)
             rect.Inflate(-1, -1)
             If Value > Minimum AndAlso Maximum > Minimum Then
                 Dim done As New Rectangle(rect.X, rect.Y, CInt(rect.Width * (Value - Minimum) / (Maximum - Minimum)), rect.Height)
