@@ -16,6 +16,11 @@ Public Class InstallTests
         Next
     End Sub
 
+    Private Function Registered(name As String) As Integer
+        Return GetSqlVal(Of Integer)(New SqlConnection(GetBaseConnectionString("localhost")), "SELECT COUNT(1) FROM sys.databases WHERE name=@dbName",
+                                     New List(Of SqlParameter) From {New SqlParameter("@dbName", name)})
+    End Function
+
     <Fact>
     Public Sub InstallSetsUpTheAppAndItsDatabase()
         Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "Cancel", "=localhost", "OK", "OK", "No")
@@ -27,6 +32,50 @@ Public Class InstallTests
         Assert.True(File.Exists("BrickTracAddIn.xlam"))
         Assert.False(File.Exists(Form1.installDir & "\BrickTracAddIns.zip"))
         Assert.False(File.Exists("Escape.dll"))
+        Assert.Equal(1, Registered(dbName))
         Assert.Contains("CREATE TABLE [dbo].[Settings]", File.ReadAllText(dbFiles & ".ldf"))
+    End Sub
+
+    <Fact>
+    Public Sub InstallAsksAgainWhenTheTypedDataSourceDoesNotAnswer()
+        Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "Cancel", "=localhost,1", "OK", "Cancel")
+        Assert.StartsWith("Sorry - we were unable to connect using that name.", prompts.Last())
+        Assert.Null(GetRegVal("dbservername"))
+    End Sub
+
+    <Fact>
+    Public Sub UpgradeImportsTheOldDatabase()
+        SetRegVal("version", "0.98.0.0")
+        SetRegVal("dbservername", "localhost")
+        Dim old As String = Path.Combine(Work, "BrickTracDB")
+        File.Delete(old & ".mdf")
+        File.Delete(old & ".ldf")
+        DoSql(New SqlConnection(GetBaseConnectionString()), $"CREATE DATABASE BrickTracDB ON PRIMARY (NAME=BrickTracDB, FILENAME='{old}.mdf') LOG ON (NAME=BrickTracDB_Log, FILENAME='{old}.ldf');")
+
+        RunJob(Sub(form) form.Btn_Install.PerformClick(), "OK", "No")
+        Assert.Equal("1.2.0.0", GetCurrentVersion())
+        Dim journal As String = File.ReadAllText(dbFiles & ".ldf")
+        Assert.Contains("CREATE TABLE [dbo].[Settings]", journal)
+        Assert.Contains("INSERT INTO Settings SELECT * FROM BrickTracDB.dbo.Settings", journal)
+        Assert.Contains("FROM BrickTracDB.dbo.Inventory_Item_History_BL h", journal)
+    End Sub
+
+    <Fact>
+    Public Sub UninstallRemovesTheDatabaseFoldersAndSettings()
+        SetRegVal("dbservername", "localhost")
+        SetRegVal("version", "1.2.0.0")
+        CreateNewDatabase(dbName)
+        Dim settings As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\ValviRa"
+        Directory.CreateDirectory(Path.Combine(settings, "BrickTrac.exe_Url_standin"))
+        Dim programFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\ValviRa\BrickTrac"
+        Directory.CreateDirectory(programFolder)
+        File.WriteAllText(Path.Combine(programFolder, "BrickTrac.exe"), "app")
+
+        Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Uninstall.PerformClick(), "Yes", "OK")
+        Assert.StartsWith("BrickTrac has successfully been Uninstalled", prompts.Last())
+        Assert.Equal(0, Registered(dbName))
+        Assert.Empty(Directory.GetDirectories(settings, "BrickTrac*"))
+        Assert.False(Directory.Exists(programFolder))
+        Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\ValviRa\BrickTrac"))
     End Sub
 End Class
