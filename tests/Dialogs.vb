@@ -8,7 +8,7 @@ Public NotInheritable Class Dialogs
     Implements IDisposable
 
     Private ReadOnly answers As Queue(Of String)
-    Private WithEvents Ticker As New Timer With {.Interval = 50}
+    Private WithEvents Ticker As New Windows.Forms.Timer With {.Interval = 50}
     Public ReadOnly Prompts As New List(Of String)
 
     Public Sub New(ParamArray answers As String())

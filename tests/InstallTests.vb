@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Public Class InstallTests
     Inherits StandInTest
 
@@ -77,5 +75,14 @@ Public Class InstallTests
         Assert.Empty(Directory.GetDirectories(settings, "BrickTrac*"))
         Assert.False(Directory.Exists(programFolder))
         Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\ValviRa\BrickTrac"))
+    End Sub
+
+    <Fact>
+    Public Sub UninstallMovesOnWhenTheDatabaseIsAlreadyGone()
+        SetRegVal("dbservername", "localhost")
+        SetRegVal("version", "1.2.0.0")
+        Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Uninstall.PerformClick(), "Yes", "OK")
+        Assert.StartsWith("BrickTrac has successfully been Uninstalled", prompts.Last())
+        Assert.Null(GetCurrentVersion())
     End Sub
 End Class

@@ -39,7 +39,7 @@ Namespace ProgressBarSample
         End Sub
 
         ''' <summary>The text the bar shows for its VisualMode.</summary>
-        Public ReadOnly Property DisplayText As String
+        Private ReadOnly Property DisplayText As String
             Get
                 Dim percent As String = $"{If(Maximum = Minimum, 0, (Value - Minimum) * 100 \ (Maximum - Minimum))}%"
                 Dim progress As String = $"{Value}/{Maximum}"
