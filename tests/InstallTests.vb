@@ -1,23 +1,10 @@
 Public Class InstallTests
     Inherits StandInTest
 
-    Const dbName As String = "BrickTracDB2"
-    Private ReadOnly dbFiles As String = $"{GetDataPath.Replace(" Installer", "")}\{dbName}"
-
     Public Sub New()
         File.Delete(Form1.installDir & "\SqlLocalDb.instances")
-        For Each database In {dbName, "BrickTracDB"}
-            DoSql(New SqlConnection(GetBaseConnectionString("localhost")), $"DROP DATABASE IF EXISTS {database};")
-        Next
-        For Each leftover In Directory.GetFiles(Path.GetDirectoryName(dbFiles), Path.GetFileName(dbFiles) & "*")
-            File.Delete(leftover)
-        Next
+        DropDatabases()
     End Sub
-
-    Private Function Registered(name As String) As Integer
-        Return GetSqlVal(Of Integer)(New SqlConnection(GetBaseConnectionString("localhost")), "SELECT COUNT(1) FROM sys.databases WHERE name=@dbName",
-                                     New List(Of SqlParameter) From {New SqlParameter("@dbName", name)})
-    End Function
 
     <Fact>
     Public Sub InstallSetsUpTheAppAndItsDatabase()
@@ -30,8 +17,8 @@ Public Class InstallTests
         Assert.True(File.Exists("BrickTracAddIn.xlam"))
         Assert.False(File.Exists(Form1.installDir & "\BrickTracAddIns.zip"))
         Assert.False(File.Exists("Escape.dll"))
-        Assert.Equal(1, Registered(dbName))
-        Assert.Contains("CREATE TABLE [dbo].[Settings]", File.ReadAllText(dbFiles & ".ldf"))
+        Assert.Equal(1, Registered(DbName))
+        Assert.Contains("CREATE TABLE [dbo].[Settings]", File.ReadAllText(DbFiles & ".ldf"))
     End Sub
 
     <Fact>
@@ -52,7 +39,7 @@ Public Class InstallTests
 
         RunJob(Sub(form) form.Btn_Install.PerformClick(), "OK", "No")
         Assert.Equal("1.2.0.0", GetCurrentVersion())
-        Dim journal As String = File.ReadAllText(dbFiles & ".ldf")
+        Dim journal As String = File.ReadAllText(DbFiles & ".ldf")
         Assert.Contains("CREATE TABLE [dbo].[Settings]", journal)
         Assert.Contains("INSERT INTO Settings SELECT * FROM BrickTracDB.dbo.Settings", journal)
         Assert.Contains("FROM BrickTracDB.dbo.Inventory_Item_History_BL h", journal)
@@ -62,7 +49,7 @@ Public Class InstallTests
     Public Sub UninstallRemovesTheDatabaseFoldersAndSettings()
         SetRegVal("dbservername", "localhost")
         SetRegVal("version", "1.2.0.0")
-        CreateNewDatabase(dbName)
+        CreateNewDatabase(DbName)
         Dim settings As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\ValviRa"
         Directory.CreateDirectory(Path.Combine(settings, "BrickTrac.exe_Url_standin"))
         Dim programFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86) & "\ValviRa\BrickTrac"
@@ -71,7 +58,7 @@ Public Class InstallTests
 
         Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Uninstall.PerformClick(), "Yes", "OK")
         Assert.StartsWith("BrickTrac has successfully been Uninstalled", prompts.Last())
-        Assert.Equal(0, Registered(dbName))
+        Assert.Equal(0, Registered(DbName))
         Assert.Empty(Directory.GetDirectories(settings, "BrickTrac*"))
         Assert.False(Directory.Exists(programFolder))
         Assert.Null(Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\ValviRa\BrickTrac"))

@@ -1,21 +1,10 @@
 Public Class SqlTests
     Inherits StandInTest
 
-    Const dbName As String = "BrickTracDB2"
-    Private ReadOnly dbFiles As String = $"{GetDataPath.Replace(" Installer", "")}\{dbName}"
-
     Public Sub New()
         SetRegVal("dbservername", "localhost")
-        DoSql(New SqlConnection(GetBaseConnectionString()), $"DROP DATABASE IF EXISTS {dbName};")
-        For Each leftover In Directory.GetFiles(Path.GetDirectoryName(dbFiles), Path.GetFileName(dbFiles) & "*")
-            File.Delete(leftover)
-        Next
+        DropDatabases()
     End Sub
-
-    Private Function Registered() As Integer
-        Return GetSqlVal(Of Integer)(New SqlConnection(GetBaseConnectionString()), "SELECT COUNT(1) FROM sys.databases WHERE name=@dbName",
-                                     New List(Of SqlParameter) From {New SqlParameter("@dbName", dbName)})
-    End Function
 
     <Fact>
     Public Sub TestConnectionPassesOnTheServerAndFailsWhereNothingAnswers()
@@ -36,11 +25,11 @@ Public Class SqlTests
 
     <Fact>
     Public Sub NewDatabaseIsCreatedAndBuilt()
-        CreateNewDatabase(dbName)
+        CreateNewDatabase(DbName)
         BuildDatabase()
-        Assert.Equal(1, Registered())
-        Assert.True(File.Exists(dbFiles & ".mdf"))
-        Dim journal As String = File.ReadAllText(dbFiles & ".ldf")
+        Assert.Equal(1, Registered(DbName))
+        Assert.True(File.Exists(DbFiles & ".mdf"))
+        Dim journal As String = File.ReadAllText(DbFiles & ".ldf")
         Assert.Contains("CREATE TABLE [dbo].[Settings]", journal)
         Assert.Contains("CREATE VIEW [dbo].[Price_Strategy_Query]", journal)
         Assert.Contains("INSERT INTO LM_Constraints", journal)
@@ -48,15 +37,15 @@ Public Class SqlTests
 
     <Fact>
     Public Sub ExistingFilesAreAttachedOrSetAsideAsTheUserAnswers()
-        CreateNewDatabase(dbName)
+        CreateNewDatabase(DbName)
         DoSql("CREATE TABLE Kept (ID INT);")
-        Answering(Sub(form) CreateNewDatabase(dbName), "Yes")
-        Assert.Equal(1, Registered())
-        Assert.Contains("CREATE TABLE Kept", File.ReadAllText(dbFiles & ".ldf"))
+        Answering(Sub(form) CreateNewDatabase(DbName), "Yes")
+        Assert.Equal(1, Registered(DbName))
+        Assert.Contains("CREATE TABLE Kept", File.ReadAllText(DbFiles & ".ldf"))
 
-        Answering(Sub(form) CreateNewDatabase(dbName), "No")
-        Assert.Equal(1, Registered())
-        Assert.DoesNotContain("CREATE TABLE Kept", File.ReadAllText(dbFiles & ".ldf"))
-        Assert.Contains("CREATE TABLE Kept", File.ReadAllText($"{dbFiles}_{Date.Today:yyyy-MM-dd}.ldf"))
+        Answering(Sub(form) CreateNewDatabase(DbName), "No")
+        Assert.Equal(1, Registered(DbName))
+        Assert.DoesNotContain("CREATE TABLE Kept", File.ReadAllText(DbFiles & ".ldf"))
+        Assert.Contains("CREATE TABLE Kept", File.ReadAllText($"{DbFiles}_{Date.Today:yyyy-MM-dd}.ldf"))
     End Sub
 End Class

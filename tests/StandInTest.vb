@@ -6,11 +6,29 @@
 ''' </summary>
 Public MustInherit Class StandInTest
     Protected Shared ReadOnly Work As String = Environment.GetEnvironmentVariable("STANDIN_WORK")
+    Protected Const DbName As String = "BrickTracDB2"
+    ' The database's files as CreateNewDatabase names them, less the extension.
+    Protected Shared ReadOnly DbFiles As String = $"{GetDataPath.Replace(" Installer", "")}\{DbName}"
 
     Protected Sub New()
         Environment.CurrentDirectory = Work
         Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("SOFTWARE\ValviRa\BrickTrac", False)
     End Sub
+
+    ''' <summary>Drops the databases that the jobs make or read on the SQL Server stand-in, and their files.</summary>
+    Protected Shared Sub DropDatabases()
+        For Each database In {DbName, "BrickTracDB"}
+            DoSql(New SqlConnection(GetBaseConnectionString("localhost")), $"DROP DATABASE IF EXISTS {database};")
+        Next
+        For Each leftover In Directory.GetFiles(Path.GetDirectoryName(DbFiles), Path.GetFileName(DbFiles) & "*")
+            File.Delete(leftover)
+        Next
+    End Sub
+
+    Protected Shared Function Registered(name As String) As Integer
+        Return GetSqlVal(Of Integer)(New SqlConnection(GetBaseConnectionString("localhost")), "SELECT COUNT(1) FROM sys.databases WHERE name=@dbName",
+                                     New List(Of SqlParameter) From {New SqlParameter("@dbName", name)})
+    End Function
 
     ''' <summary>
     ''' Runs a job on a UI thread of its own, with the program's Form1, answering its prompts in order,
