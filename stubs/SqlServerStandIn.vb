@@ -42,7 +42,11 @@ Module SqlServerStandIn
         Directory.CreateDirectory(stateDir)
         For Each address In {IPAddress.Loopback, IPAddress.IPv6Loopback}
             Dim listener As New TcpListener(address, port)
-            listener.Start()
+            Try
+                listener.Start()
+            Catch ex As SocketException
+                Continue For ' no IPv6 loopback here
+            End Try
             Dim acceptor As New Thread(Sub()
                                            Do
                                                Dim client As TcpClient = listener.AcceptTcpClient()
@@ -77,7 +81,12 @@ Module SqlServerStandIn
                             Dim skip As Integer = BitConverter.ToInt32(message, 0)
                             Execute(s, Encoding.Unicode.GetString(message, skip, message.Length - skip), New Dictionary(Of String, Object), tokens, False)
                         Case &H3
-                            Rpc(s, message, tokens)
+                            Try
+                                Rpc(s, message, tokens)
+                            Catch ex As SqlError
+                                WriteError(tokens, ex.Number, ex.Message)
+                                WriteDone(tokens, &HFE, 2, 0)
+                            End Try
                         Case &H6 ' attention
                             WriteDone(tokens, &HFD, &H20, 0)
                         Case Else
