@@ -72,4 +72,13 @@ Public Class InstallTests
         Assert.StartsWith("BrickTrac has successfully been Uninstalled", prompts.Last())
         Assert.Null(GetCurrentVersion())
     End Sub
+
+    <Fact>
+    Public Sub UpdateRequiredComparesVersionsPartByPart()
+        Assert.True(UpdateRequired(Nothing, "1.0.0.0"))
+        Assert.True(UpdateRequired("1.2.0.0", "1.10.0.0"))
+        Assert.False(UpdateRequired("2.0.0.0", "1.9.9.9"))
+        Assert.False(UpdateRequired("1.2.0.0", "1.2.0.0"))
+        Assert.True(UpdateRequired("1.2", "1.2.0.1"))
+    End Sub
 End Class
