@@ -1,8 +1,9 @@
 #!/bin/bash
 # Starts the installer (a Release build) against the stand-ins in stubs/, or with "test" runs the tests
 # against them. It installs what is missing from Debian's packages, builds, makes the stand-in CA and
-# certificate if missing, lays the tool stand-ins (netsh, wmic, SqlLocalDb) and the VC++ runtime file in
-# the run's folders, starts the web and SQL Server stand-ins, and ends them when it is done.
+# certificate if missing, lays the tool stand-ins (netsh, wmic, SqlLocalDb) in the run's folders and the
+# program stand-ins (the app, the LocalDB and VC++ installers) in the run's copy of the site, starts the
+# web and SQL Server stand-ins, and ends them when it is done.
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 mode=${1:-start}
@@ -49,9 +50,18 @@ tool="$dir/work/C:\\Program Files (x86)\\ValviRa\\BrickTrac\\SqlLocalDb"
 cp "$standins" "$tool" && chmod +x "$tool" "$dir/bin/netsh" "$dir/bin/wmic"
 mkdir -p "$dir/work/C:/Program Files (x86)/ValviRa/BrickTrac"
 ln -sf "$tool" "$dir/work/C:/Program Files (x86)/ValviRa/BrickTrac/SqlLocalDb"
-touch "$dir/work/C:\\Windows\\SysNative\\vcruntime140.dll"
+# Mono starts "C:\Program Files (x86)\ValviRa\BrickTrac\BrickTrac.exe" without its drive letter, at the
+# root: a link there names the app file that Install lays in the working folder.
+mkdir -p "/Program Files (x86)/ValviRa/BrickTrac"
+ln -sfn "$dir/work/C:\\Program Files (x86)\\ValviRa\\BrickTrac\\BrickTrac.exe" "/Program Files (x86)/ValviRa/BrickTrac/BrickTrac.exe"
+# The site the web stand-in serves: stubs/site with the program stand-ins laid in at their links.
+rm -rf "$dir/site" && cp -r "$root/stubs/site" "$dir/site"
+for link in updates.example/files/BrickTrac.exe aka.ms/vs/16/release/vc_redist.x86.exe aka.ms/vs/16/release/vc_redist.x64.exe \
+            download.microsoft.com/download/3/8/d/38de7036-2433-4207-8eae-06e247e17b25/SqlLocalDB.msi; do
+  mkdir -p "$dir/site/$(dirname "$link")" && cp "$standins" "$dir/site/$link"
+done
 
-mono "$standins" web "$root/stubs/site" "$dir/uploads" "$certs/site.p12" 3128 > "$dir/web.log" 2>&1 &
+mono "$standins" web "$dir/site" "$dir/uploads" "$certs/site.p12" 3128 > "$dir/web.log" 2>&1 &
 web=$!
 mono "$standins" sql "$dir/sql" 1433 > "$dir/sql.log" 2>&1 &
 sql=$!

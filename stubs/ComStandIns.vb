@@ -24,8 +24,6 @@ End Class
 Public Class ShellApplication
     ''' <summary>No browser is here: hands the URL to the run, in the file that STANDIN_OPENED names, and prints it.</summary>
     Public Sub Open(url As String)
-        Dim opened As String = Environment.GetEnvironmentVariable("STANDIN_OPENED")
-        If Not String.IsNullOrEmpty(opened) Then File.AppendAllText(opened, url & vbLf)
-        Console.WriteLine($"Shell.Application stand-in: open {url}")
+        Record(url)
     End Sub
 End Class

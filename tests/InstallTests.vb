@@ -1,15 +1,24 @@
 Public Class InstallTests
     Inherits StandInTest
 
+    ' The VC++ runtime file that Install checks for, and the file where the program stand-ins record their runs.
+    Private Const Runtime As String = "C:\Windows\SysNative\vcruntime140.dll"
+    Private Shared ReadOnly Ran As String = Environment.GetEnvironmentVariable("STANDIN_OPENED")
+
     Public Sub New()
         File.Delete(Form1.installDir & "\SqlLocalDb.instances")
+        File.WriteAllBytes(Runtime, {})
+        File.Delete(Ran)
         DropDatabases()
     End Sub
 
     <Fact>
     Public Sub InstallSetsUpTheAppAndItsDatabase()
-        Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "Cancel", "=localhost", "OK", "OK", "No")
+        File.Delete(Runtime)
+        Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "OK", "Cancel", "=localhost", "OK", "OK", "Yes")
         Assert.StartsWith("BrickTrac installation of version 1.2.0.0 complete!", prompts.Last())
+        Assert.True(File.Exists(Runtime))
+        Assert.True(SpinWait.SpinUntil(Function() File.Exists(Ran) AndAlso File.ReadAllText(Ran).Contains("BrickTrac app stand-in started"), 30000))
         Assert.Equal("localhost", GetRegVal("dbservername"))
         Assert.Equal("1.2.0.0", GetCurrentVersion())
         Assert.True(File.Exists(Form1.installDir & "\BrickTrac.exe"))
@@ -26,6 +35,14 @@ Public Class InstallTests
         Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "Cancel", "=localhost,1", "OK", "Cancel")
         Assert.StartsWith("Sorry - we were unable to connect using that name.", prompts.Last())
         Assert.Null(GetRegVal("dbservername"))
+    End Sub
+
+    <Fact>
+    Public Sub InstallRunsTheLocalDbInstallerThenAsksForADataSource()
+        Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "OK", "Cancel")
+        Assert.StartsWith("BrickTrac could not detect a local SQL Server", prompts(0))
+        Assert.Equal("LocalDB installer stand-in ran" & vbLf, File.ReadAllText(Ran))
+        Assert.StartsWith("BrickTrac is having trouble finding or installing SQL Server.", prompts.Last())
     End Sub
 
     <Fact>
