@@ -42,6 +42,7 @@ Public Class Form1
 
         ' Get latest version info from webserver
         Dim ver As Specialized.NameValueCollection = GetLatestVersionInfo()
+        If ver Is Nothing Then Exit Sub ' No server answered: GetLatestVersionInfo said so and is closing the installer
         If CInt(ver("installer")) > installerVersion Then
             Log(String.Format("Current Installer Version #{0}; Latest version ${1}", installerVersion, ver("installer")))
             MsgBox("You are using an outdated BrickTrac installer. Please get a fresh copy and try again.",
@@ -78,6 +79,9 @@ Public Class Form1
                         Else
                             Log(String.Format("Exception downloading BrickTrac.exe: {0}{1}",
                                                ex.Message, If(ex.InnerException Is Nothing, "", ": " & ex.InnerException.Message)))
+                            MsgBox("BrickTrac Installer cannot continue - BrickTrac.exe could not be downloaded. Check your internet connection and try again.", MsgBoxStyle.Critical, "BRICKTRAC.EXE DOWNLOAD FAILED")
+                            PB_Installer.Visible = False
+                            Exit Sub
                         End If
                     End Try
                 Loop Until i = 0 Or i = 5

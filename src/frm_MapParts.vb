@@ -22,10 +22,10 @@ Public Class Frm_MapParts
         GridParts.AutoGenerateColumns = False
         GridParts.DataSource = GetTable(SQL, Nothing)
 
-        ' Reads the totals from row 0, so the query must return at least one row.
-        lbl_Header.Text = $"BrickTrac was unable to automatically convert {GridParts.Rows(0).DataBoundItem("TotQty")} of your parts to BrickLink IDs"
+        ' Reads the totals from row 0; an empty grid shows 0.
+        lbl_Header.Text = $"BrickTrac was unable to automatically convert {If(GridParts.RowCount > 0, GridParts.Rows(0).DataBoundItem("TotQty"), 0)} of your parts to BrickLink IDs"
         lbl_Why.Text = $"The most common cause is a case where a single item number in Rebrickable can represent 2 or more BrickLink items. In other cases, the item type may differ between Rebrickable and BrickLink."
-        lbl_Fix.Text = $"{GridParts.Rows(0).DataBoundItem("UnsyncQty")} of these items are not synced to BrickLink, so if you don't enter a part number, BrickTrac won't be able to restore their information in the future. In addition, if you've used the Batch functionality, you risk losing some batch cost data."
+        lbl_Fix.Text = $"{If(GridParts.RowCount > 0, GridParts.Rows(0).DataBoundItem("UnsyncQty"), 0)} of these items are not synced to BrickLink, so if you don't enter a part number, BrickTrac won't be able to restore their information in the future. In addition, if you've used the Batch functionality, you risk losing some batch cost data."
         lbl_How.Text = $"Select the BrickLink item type and type the correct Bricklink Item Number. If the item number is a valid one, the cell will turn green and the BrickLink item name will appear.  Right-Click on a cell to look up that part on Rebrickable, which may have a link to the corresponding BrickLink item."
     End Sub
 
@@ -88,7 +88,7 @@ Public Class Frm_MapParts
     Private Sub OpenRBPage(row As DataRowView)
         Dim ItemType = row("ItemType")
         Dim ItemNum = row("ItemNum")
-        Dim ColorID = Nothing
+        Dim ColorID = row("ColorID")
         Select Case ItemType
             Case "P"
                 CreateObject("Shell.Application").Open($"https://rebrickable.com/parts/{ItemNum}/{IIf(ColorID >= 0, "x/" & ColorID, "")}")
@@ -132,21 +132,26 @@ Public Class Frm_MapParts
                                                                   New SqlParameter("@Color", rw.DataBoundItem("BLColor")),
                                                                   New SqlParameter("@RBType", rw.Cells("ItemType").Value),
                                                                   New SqlParameter("@RBNum", rw.Cells("ItemNum").Value),
-                                                                  New SqlParameter("@RBColor", rw.DataBoundItem("ColorID"))}
-                    ' Copies every old history row for that type, number and color onto the new
-                    ' number. The color is kept only for PART and GEAR and is stored as 0
-                    ' otherwise.
+                                                                  New SqlParameter("@RBColor", rw.DataBoundItem("ColorID")),
+                                                                  New SqlParameter("@RBLoc", rw.DataBoundItem("LocationID")),
+                                                                  New SqlParameter("@Sticker", rw.DataBoundItem("Sticker")),
+                                                                  New SqlParameter("@Cond", rw.DataBoundItem("Cond"))}
+                    ' Copies the old history rows of this grid row (type, number, color, location,
+                    ' sticker and condition) onto the new number. The color is kept only for PART
+                    ' and GEAR and is stored as 0 otherwise.
                     DoSql(Conn, "INSERT INTO inventory.Item_History
                                  SELECT Timestamp, BatchID, LocationID, @Type, @Num, iif(@Type in('PART','GEAR'),@color,0), QtyFound 
                                  FROM BrickTracDB.dbo.Inventory_Item_History
-                                 WHERE ItemType=@RBType AND ItemNum=@RBNum AND ColorID=@RBColor;", Params)
+                                 WHERE ItemType=@RBType AND ItemNum=@RBNum AND ColorID=@RBColor
+                                   AND LocationID=@RBLoc AND coalesce(Sticker,'')=@Sticker AND coalesce(Cond,'')=coalesce(@Cond,'');", Params)
 
-                    ' Location links match on the old number alone, so all 'I' links for it are
-                    ' copied whatever their color.
+                    ' Location links of the old number in this color, or in any color (-1), are
+                    ' copied once: a link the new table already holds is not added again.
                     DoSql(Conn, "INSERT INTO inventory.Location_Map
                                  SELECT LocationID, LinkType, @Num, @Color 
-                                 FROM BrickTracDB.dbo.Inventory_Location_Map
-                                 WHERE LinkType='I' AND LinkedTo=@RBNum;", Params)
+                                 FROM BrickTracDB.dbo.Inventory_Location_Map m
+                                 WHERE LinkType='I' AND LinkedTo=@RBNum AND ColorID IN (@RBColor,-1)
+                                   AND NOT EXISTS (SELECT 1 FROM inventory.Location_Map n WHERE n.LocationID=m.LocationID AND n.LinkType='I' AND n.LinkedTo=@Num AND n.ColorID=@Color);", Params)
 
                 End If
             Next

@@ -364,7 +364,10 @@ Module vb_SetupDB
         ' The old database is looked up by the fixed name BrickTracDB on the same server, and
         ' every query below reads it by three-part name. If it is missing, the user is told, the
         ' data folder is opened, and nothing is imported.
-        Dim dt As DataTable = GetTable(New SqlConnection(GetBaseConnectionString()), "SELECT * FROM master.dbo.sysdatabases WHERE name='BrickTracDB'")
+        Dim dt As DataTable
+        Using cn As New SqlConnection(GetBaseConnectionString())
+            dt = GetTable(cn, "SELECT * FROM master.dbo.sysdatabases WHERE name='BrickTracDB'")
+        End Using
         If dt.Rows.Count = 0 Then
             MsgBox("BrickTrac cannot find your existing database, even though it appears you've used BrickTrac before. BrickTrac will finish installing the latest version, but if you have inventory or batches saved, contact the developer for help.", MsgBoxStyle.Critical, "CANNOT FIND PREVIOUS DATABASE")
             System.Diagnostics.Process.Start(GetDataPath)
@@ -476,7 +479,7 @@ Module vb_SetupDB
             DoSql(conn, "INSERT INTO Inventory.Item_History
                             SELECT Timestamp, BatchID, h.LocationID, 'PART' AS ItemType, '970c' + format(BLColor,'00') ItemNum, c.ColorID BLColor, QtyFound
                             FROM BrickTracDB.dbo.Inventory_Item_History_BL h
-                            LEFT JOIN Bricklink.Color_List c on c.ColorID = CASE h.ItemNum WHEN '970x021' THEN 5 WHEN '970x026' THEN 1 WHEN '970x192' THEN 88 WHEN '970x194' THEN 86 WHEN '970x199' THEN 85 END
+                            JOIN Bricklink.Color_List c on c.ColorID = CASE h.ItemNum WHEN '970x021' THEN 5 WHEN '970x026' THEN 1 WHEN '970x192' THEN 88 WHEN '970x194' THEN 86 WHEN '970x199' THEN 85 END
                             WHERE h.ItemNum like '970%' and h.ItemNum not like '%pb%' and h.ItemNum not like '%pr%' and h.ItemNum <> '970c00';")
 
             'Import Location Maps
@@ -500,7 +503,7 @@ Module vb_SetupDB
 	                                 count(*) OVER (PARTITION BY l.Cond, l.LocationID) Occurrences, count(*) OVER (PARTITION BY l.Cond, bc.CatID) InLocs
                                  FROM BrickTracDB.dbo.Inventory_Location_Map m
                                    JOIN BrickTracDB.dbo.RB_Category_List c on m.LinkedTo=c.CatID
-                                   JOIN BrickTracDB.dbo.Inventory_by_Location ibl on m.LinkedTo=ibl.PartCat
+                                   JOIN BrickTracDB.dbo.Inventory_by_Location ibl on m.LinkedTo=ibl.PartCat AND m.LocationID=ibl.LocationID
                                    JOIN BrickTracDB.dbo.Inventory_Locations l on m.LocationID=l.LocationID
                                    LEFT JOIN Bricklink.Item_List bi on ibl.BLPartNum=bi.Number
                                    LEFT JOIN Bricklink.Category_List bc on bi.Category_ID=bc.CatID
@@ -534,7 +537,7 @@ Module vb_SetupDB
                 Pc16Diff.ShowDialog()
 
                 'Import Shipping Address
-                DoSql(conn, "ALTER TABLE Bricklink_Order_List ALTER COLUMN ShippingAddress NVARCHAR(MAX)")
+                DoSql(conn, "ALTER TABLE Bricklink.Order_List ALTER COLUMN ShipAddress NVARCHAR(MAX)")
             End If
 
         End Using

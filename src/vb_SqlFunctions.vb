@@ -87,7 +87,7 @@ Module vb_SqlFunctions
         If Not MyReg Is Nothing Then
             Dim version As Object = MyReg.GetValue("CurrentVersion")
             ' The SQL Express named instance is chosen over LocalDB when both qualify.
-            If Not version Is Nothing And Left(version, 2) >= 13 Then Return "localhost\SQLExpress"
+            If Not version Is Nothing AndAlso Left(version, 2) >= 13 Then Return "localhost\SQLExpress"
         End If
 
         '    checking for SQL Server Database Version (localDB)  Version 13 and above
@@ -249,17 +249,18 @@ Module vb_SqlFunctions
         Try
             vb_Utilities.Log(String.Format("Testing connection for {0}", GetBaseConnectionString(dsn)))
             If warn Then MsgBox("Testing SQL connection - this may take a minute. Click OK to continue.")
-            Dim db As New SqlConnection(GetBaseConnectionString(dsn))
-            ' This is a good way to test for the existance of the server
-            db.Open()
-            Dim ver As Integer = GetSqlVer(db)
-            db.Close()
+            Using db As New SqlConnection(GetBaseConnectionString(dsn))
+                ' This is a good way to test for the existance of the server
+                db.Open()
+                Dim ver As Integer = GetSqlVer(db)
+                db.Close()
 
-            vb_Utilities.Log(String.Format("Testing {0}: Good! Ver #{1}", dsn, ver))
+                vb_Utilities.Log(String.Format("Testing {0}: Good! Ver #{1}", dsn, ver))
 
-            ' Only servers with major version 14 or higher pass. Any exception, including a failed
-            ' login, also gives False.
-            Return (ver >= 14)
+                ' Only servers with major version 14 or higher pass. Any exception, including a failed
+                ' login, also gives False.
+                Return (ver >= 14)
+            End Using
         Catch ex As Exception
             vb_Utilities.LogError(String.Format("ERROR testing Data Source: {0}", ex.Message), "", 1)
             Return False
@@ -283,8 +284,10 @@ Module vb_SqlFunctions
     End Sub
 
     Public Function GetSqlVer(Optional conn As SqlConnection = Nothing) As Integer
-        If conn Is Nothing Then conn = New SqlConnection(GetDBConnectionString)
+        Dim ownConnection As Boolean = conn Is Nothing
+        If ownConnection Then conn = New SqlConnection(GetDBConnectionString)
         Dim sqlVer = GetSqlVal(Of String)(conn, "SELECT SERVERPROPERTY('ProductVersion')")
+        If ownConnection Then conn.Dispose()
         vb_Utilities.Log(String.Format("SQL Version is {0}", sqlVer))
         ' Keeps the major version only, so "15.0.2000.5" gives 15.
         Return sqlVer.Split(".")(0)

@@ -82,7 +82,12 @@ Module vb_Utilities
                          boundary, LogFile.Split("\").Last, "text/html", vbCrLf, "file", fileContent)
         Dim postBytes As Byte() = WC.Encoding.GetBytes(postData)
 
-        Dim response As Byte() = wClient.UploadData(URL, "POST", postBytes)
+        Dim response As Byte() = {}
+        Try
+            response = wClient.UploadData(URL, "POST", postBytes)
+        Catch ex As WebException
+            ' No connection: the empty response is logged as a failure below
+        End Try
         Log("Ending Log Upload")
         If System.Text.Encoding.UTF8.GetString(response, 0, response.Length).Contains("Success") Then
             Log("Log Upload was a Success")
@@ -97,16 +102,17 @@ Module vb_Utilities
             request.DownloadFile(link, Path.GetTempPath() & "bricktracsqlinstall.msi")
         End Using
 
-        Dim CMDprocess As New Process()
-        CMDprocess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-        CMDprocess.StartInfo.CreateNoWindow = True
-        CMDprocess.StartInfo.FileName = Path.GetTempPath() & "bricktracsqlinstall.msi"
-        CMDprocess.Start()
-        Log("Installed LocalDB")
+        Using CMDprocess As New Process()
+            CMDprocess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+            CMDprocess.StartInfo.CreateNoWindow = True
+            CMDprocess.StartInfo.FileName = Path.GetTempPath() & "bricktracsqlinstall.msi"
+            CMDprocess.Start()
+            Log("Installed LocalDB")
 
-        Do
-            CMDprocess.Refresh()
-        Loop Until CMDprocess.WaitForExit(1000)
+            Do
+                CMDprocess.Refresh()
+            Loop Until CMDprocess.WaitForExit(1000)
+        End Using
         Log("Install complete.")
         File.Delete(Path.GetTempPath() & "bricktracsqlinstall.msi")
     End Sub
@@ -138,15 +144,15 @@ Module vb_Utilities
             Process.Start()
             Log($"Executing {filename}")
 
-            Do
-                Process.Refresh()
-            Loop Until Process.WaitForExit(1000)
-            Log("Execution complete.")
             Using reader As StreamReader = Process.StandardOutput
                 While Not reader.EndOfStream
                     results.Add(reader.ReadLine())
                 End While
             End Using
+            Do
+                Process.Refresh()
+            Loop Until Process.WaitForExit(1000)
+            Log("Execution complete.")
         End Using
         Return results
     End Function
@@ -224,7 +230,8 @@ Module vb_Utilities
         Dim latestVer As String() = latest.Split(".")
 
         For i = 0 To currVer.Length - 1
-            If latestVer.Length <= i OrElse CType(currVer(i), Integer) < CType(latestVer(i), Integer) Then
+            If latestVer.Length <= i Then Return False
+            If CType(currVer(i), Integer) < CType(latestVer(i), Integer) Then
                 Return True
             End If
             If CType(currVer(i), Integer) > CType(latestVer(i), Integer) Then

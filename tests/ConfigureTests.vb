@@ -11,6 +11,13 @@ Public Class ConfigureTests
     End Sub
 
     <Fact>
+    Public Sub RunProcessWaitReadsMoreOutputThanAPipeHolds()
+        Dim run As Tasks.Task(Of List(Of String)) = Tasks.Task.Run(Function() RunProcessWait("seq", "1 30000"))
+        Assert.True(run.Wait(30000), "RunProcessWait did not return")
+        Assert.Equal(30000, run.Result.Count)
+    End Sub
+
+    <Fact>
     Public Sub StartMenuShortcutNamesItsTarget()
         Dim shortcut As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonStartMenu), "Programs", "BrickTrac") & "\BrickTrac.lnk"
         File.Delete(shortcut)

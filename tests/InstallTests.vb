@@ -31,6 +31,33 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub InstallStopsWhenTheAppFileCannotBeDownloaded()
+        Dim served As String = Path.Combine(Work, "..", "site", "updates.example", "files", "BrickTrac.exe")
+        File.Move(served, served & ".aside")
+        Try
+            Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "OK")
+            Assert.StartsWith("BrickTrac Installer cannot continue - BrickTrac.exe could not be downloaded.", prompts.Single())
+            Assert.Null(GetCurrentVersion())
+        Finally
+            File.Move(served & ".aside", served)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InstallWithoutAConnectionEndsWithTheServersMessage()
+        Dim proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:1") ' nothing listens there
+        Try
+            Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "OK", "OK")
+            Assert.StartsWith("BrickTrac has been unable to reach its servers to get version history.", prompts(0))
+            Assert.StartsWith("BrickTrac has been unable to reach its servers to get installation info.", prompts(1))
+            Assert.Contains("Log Upload was a Failure", File.ReadAllText(LogFile))
+        Finally
+            Net.WebRequest.DefaultWebProxy = proxy
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InstallAsksAgainWhenTheTypedDataSourceDoesNotAnswer()
         Dim prompts As List(Of String) = RunJob(Sub(form) form.Btn_Install.PerformClick(), "Cancel", "=localhost,1", "OK", "Cancel")
         Assert.StartsWith("Sorry - we were unable to connect using that name.", prompts.Last())

@@ -36,6 +36,20 @@ Public Class SqlTests
     End Sub
 
     <Fact>
+    Public Sub MapPartsScreenOpensAndClosesWithNothingToConvert()
+        CreateNewDatabase(DbName)
+        Dim header As String = Nothing
+        Answering(Sub(form)
+                      Using screen As New Frm_MapParts()
+                          screen.Show()
+                          header = screen.lbl_Header.Text
+                          screen.Close()
+                      End Using
+                  End Sub, "Yes", "OK")
+        Assert.Equal("BrickTrac was unable to automatically convert 0 of your parts to BrickLink IDs", header)
+    End Sub
+
+    <Fact>
     Public Sub ExistingFilesAreAttachedOrSetAsideAsTheUserAnswers()
         CreateNewDatabase(DbName)
         DoSql("CREATE TABLE Kept (ID INT);")
