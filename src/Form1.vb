@@ -205,12 +205,12 @@ Public Class Form1
         ' Add BrickLink tracking registry key
         Dim BrickLinkKey As String = "SOFTWARE\BrickLinkStats"
         Try
-            Dim currentUser As NTAccount = TryCast(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing) _
+            Dim everyone As NTAccount = TryCast(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing) _
                                                    .Translate(GetType(NTAccount)), NTAccount)
             Using rk As RegistryKey = Registry.LocalMachine.CreateSubKey(
                                           BrickLinkKey, RegistryKeyPermissionCheck.ReadWriteSubTree)
                 Dim rs As RegistrySecurity = rk.GetAccessControl()
-                Dim rule As RegistryAccessRule = New RegistryAccessRule(currentUser.ToString,
+                Dim rule As RegistryAccessRule = New RegistryAccessRule(everyone.ToString,
                                                  RegistryRights.QueryValues Or RegistryRights.SetValue Or RegistryRights.CreateSubKey Or RegistryRights.EnumerateSubKeys _
                                                  Or RegistryRights.Notify Or RegistryRights.ReadPermissions,
                                                  InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow)
@@ -251,12 +251,12 @@ Public Class Form1
         End If
 
         ' Delete the database
-        Dim dataSource$ = GetBaseConnectionString(Nothing)
-        Log($"Deleting database {dbName} from {dataSource}")
-        If dataSource IsNot Nothing Then ' If no connection path configured, DB is stored on some instance inaccessible to us
+        Dim connectionString$ = GetBaseConnectionString(Nothing)
+        Log($"Deleting database {dbName} from {connectionString}")
+        If connectionString IsNot Nothing Then ' If no connection path configured, DB is stored on some instance inaccessible to us
             KillDBLocks()
 
-            Using cn As New SqlConnection(dataSource)
+            Using cn As New SqlConnection(connectionString)
                 If IO.File.Exists($"{GetDataPath.Replace(" Installer", "")}/{dbName}.mdf") Then
 
                     ' drop database 

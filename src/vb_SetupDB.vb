@@ -533,8 +533,8 @@ Module vb_SetupDB
             If dtMiss.Rows.Count > 0 Then
                 ' Shown only when something could not be converted. ShowDialog blocks, so the
                 ' import waits until the form closes.
-                Dim Pc16Diff As New Frm_MapParts
-                Pc16Diff.ShowDialog()
+                Dim mapParts As New Frm_MapParts
+                mapParts.ShowDialog()
 
                 'Import Shipping Address
                 DoSql(conn, "ALTER TABLE Bricklink.Order_List ALTER COLUMN ShipAddress NVARCHAR(MAX)")

@@ -32,10 +32,10 @@ Module vb_SqlFunctions
 
     Public Function GetDbDSN(ByVal installDir As String) As String
         Dim results As List(Of String) = RunProcess(installDir & "\SqlLocalDb", "i")
-        Dim lowInstance As String = Nothing
-        ' Starting value for the version comparison; lowInstance stays Nothing unless some
+        Dim highestInstance As String = Nothing
+        ' Starting value for the version comparison; highestInstance stays Nothing unless some
         ' instance's version passes UpdateRequired against this value.
-        Dim lowestVersion As String = "13.99999.99999.99999"
+        Dim highestVersion As String = "13.99999.99999.99999"
         For Each line As String In results
             Dim instance As String = ""
             ' Each instance's "Name:" line must come before its "Version:" line, because the name
@@ -47,9 +47,9 @@ Module vb_SqlFunctions
                     ' Remove(0, 9) drops "Version:" plus one more character, so "Version:
                     ' 15.0.4153.1" leaves "15.0.4153.1"; LTrim removes any extra leading spaces.
                     vb_Utilities.Log(String.Format("Checking Sql instance {0}: Version = {1}", line, LTrim(query.Remove(0, 9))))
-                    If vb_Utilities.UpdateRequired(lowestVersion, query.Remove(0, 9)) Then
-                        lowInstance = "(LocalDB)\" & instance
-                        lowestVersion = query.Remove(0, 9)
+                    If vb_Utilities.UpdateRequired(highestVersion, query.Remove(0, 9)) Then
+                        highestInstance = "(LocalDB)\" & instance
+                        highestVersion = query.Remove(0, 9)
                     End If
                 ElseIf query Like "The automatic instance * is not created." Then
                     ' One automatic instance that was never created makes the whole search stop
@@ -58,12 +58,12 @@ Module vb_SqlFunctions
                 End If
             Next
         Next
-        If lowInstance = Nothing Then
+        If highestInstance = Nothing Then
             vb_Utilities.Log("No Local SQL Instance Found - Creating one")
             Return CreateDBInstance(installDir)
         End If
-        vb_Utilities.Log(String.Format("Using Sql Instance {0} version #{1}", lowInstance, LTrim(lowestVersion)))
-        Return lowInstance
+        vb_Utilities.Log(String.Format("Using Sql Instance {0} version #{1}", highestInstance, LTrim(highestVersion)))
+        Return highestInstance
     End Function
 
     Public Function GetInstVer(ByVal installDir As String, ByVal dsn As String) As String
