@@ -18,9 +18,7 @@ Public Class Form1
     Const installerVersion As Integer = 42 ' Version needed to work as intended
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim history As String
-        history = GetVersionHistory()
-        Txt_VersionHistory.Rtf = history
+        Txt_VersionHistory.Rtf = GetVersionHistory()
 
         lbl_Ver.Text = String.Format("Installer v.{0}", installerVersion)
 

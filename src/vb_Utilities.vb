@@ -28,15 +28,14 @@ Module vb_Utilities
             firstRun = True
         End If
         If depth > 1 Then
-            Dim calls As New StackFrame(depth, True)
-            methodName = calls.GetMethod.Name
-            sourceFile = calls.GetMethod.ReflectedType.Name
-            lineNumber = calls.GetFileLineNumber
+            Dim caller As New StackFrame(depth, True)
+            methodName = caller.GetMethod.Name
+            sourceFile = caller.GetMethod.ReflectedType.Name
+            lineNumber = caller.GetFileLineNumber
         Else
             sourceFile = sourceFile.Split("\").Last
         End If
 
-        Dim method = New StackFrame(depth).GetMethod()
         Dim nowStr As String = DateTime.Now.ToString("HH:mm:ss.fff")
         Do
             Try
@@ -70,7 +69,6 @@ Module vb_Utilities
         End If
     End Sub
     Public Sub UploadLog()
-        Dim WC As New WebClient
         Dim URL As String = "http://www.mediafire.com/api/1.5/upload/simple.php?filedrop_key=YOUR_FILEDROP_KEY&action_on_duplicate=replace"
         Log("Starting Log Upload")
         Dim wClient As New WebClient()
@@ -80,7 +78,7 @@ Module vb_Utilities
         Dim fileContent As String = wClient.Encoding.GetString(fileData)
         Dim postData As String = String.Format("--{0}{3}Content-Disposition: form-data; name=""{4}""; filename=""{1}""{3}Content-Type: {2}{3}{3}{5}{3}--{0}--{3}",
                          boundary, LogFile.Split("\").Last, "text/html", vbCrLf, "file", fileContent)
-        Dim postBytes As Byte() = WC.Encoding.GetBytes(postData)
+        Dim postBytes As Byte() = wClient.Encoding.GetBytes(postData)
 
         Dim response As Byte() = {}
         Try
@@ -165,7 +163,7 @@ Module vb_Utilities
                                 "https://updates.example/BrickTrac.json",
                                 "https://script.google.com/macros/s/SCRIPT_ID/exec?action=btinfo"}
         Dim wc As New WebClient
-        Dim reader As String = ""
+        Dim content As String = ""
         Dim xml As XElement
 
         If IsDebug() Then
@@ -178,18 +176,18 @@ Module vb_Utilities
 
         For Each currentURL As String In URLs
             Try
-                reader = New StreamReader(wc.OpenRead(currentURL)).ReadToEnd
-                xml = XElement.Parse(reader.Replace("\""", """"))
+                content = New StreamReader(wc.OpenRead(currentURL)).ReadToEnd
+                xml = XElement.Parse(content.Replace("\""", """"))
             Catch ex As WebException
                 LogError($"There was a fatal error attempting to look up installation info from {Regex.Match(currentURL, "(?<=:\/\/)[^\/]+(?=\/|$)").Value}. BrickTrac will attempt a backup site but please contact the developer. WEBERROR #{ex.Status}: {ex.Message}", "u")
                 Continue For
             Catch ex As XmlException
-                If reader.Contains("Generating new download key") Then
+                If content.Contains("Generating new download key") Then
                     LogError("Mediafire generating new download key - waiting 5 seconds", "")
                     Sleep(5000)
                     Return GetLatestVersionInfo()
                 Else
-                    LogError($"XML Exception: {ex.Message} from source={ex.SourceUri}; readerString={reader}", "")
+                    LogError($"XML Exception: {ex.Message} from source={ex.SourceUri}; readerString={content}", "")
                     LogError($"There was an error reading the installation info from {Regex.Match(currentURL, "(?<=:\/\/)[^\/]+(?=\/|$)").Value}. BrickTrac will attempt a backup site but please contact the developer. Message = {ex.Message}", "u")
                     Continue For
                 End If
@@ -335,10 +333,10 @@ Module vb_Utilities
     End Sub
     Public Sub Sleep(milliseconds As Long)
         Log($"Sleeping for {milliseconds}ms")
-        Dim ms As DateTime = Now.AddMilliseconds(milliseconds)
+        Dim wakeTime As DateTime = Now.AddMilliseconds(milliseconds)
         Do
             'wait
-        Loop Until Now >= ms
+        Loop Until Now >= wakeTime
     End Sub
     Private Const VerNotesMF As String = "https://www.mediafire.com/file_premium/NOTES_FILE_ID"
     Private Const VerNotesAD As String = "https://updates.example/BrickTrac%20Version%20Notes.txt"
@@ -346,9 +344,9 @@ Module vb_Utilities
         Dim URLs As String() = {VerNotesMF, VerNotesAD}
         Dim wc As New WebClient
         For Each currentURL As String In URLs
-            Dim reader As Char()
+            Dim content As Char()
             Try
-                reader = New StreamReader(wc.OpenRead(currentURL)).ReadToEnd.ToCharArray()
+                content = New StreamReader(wc.OpenRead(currentURL)).ReadToEnd.ToCharArray()
             Catch ex As WebException
                 LogError($"There was a fatal error attempting to look up version history from {Regex.Match(currentURL, "(?<=:\/\/)[^\/]+(?=\/|$)").Value}. BrickTrac will attempt a backup site but please contact the developer. WEBERROR #{ex.Status}: {ex.Message}", "u")
                 Continue For
@@ -358,7 +356,7 @@ Module vb_Utilities
             End Try
             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder()
             Dim hasBullet As Boolean = False
-            For Each c As String In reader
+            For Each c As String In content
                 If AscW(c) = &H25CF Then
                     sb.Append("\b\ul\u9679?") 'bullet char editing for RTF control characters
                     hasBullet = True
@@ -377,7 +375,7 @@ Module vb_Utilities
             sb = sb.Replace("- New Feature!", "\b - New Feature! \b0") _
                 .Replace("- New:", "\b - New: \b0") _
                 .Replace("- Backstage:", "\i - Backstage: \i0")
-            If reader.Contains("●"c) Then
+            If content.Contains("●"c) Then
                 Return "{\rtf1\ansi " & sb.ToString & "}"
             Else
                 LogError($"Invalid return data for Version History from {currentURL}", "")
